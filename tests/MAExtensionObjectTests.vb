@@ -70,14 +70,14 @@ Public Class MAExtensionObjectTests
     End Sub
 
     <Theory>
-    <InlineData(Infrastructure, "contact", DeprovisionAction.Delete)>
-    <InlineData(Infrastructure, "group", DeprovisionAction.Delete)>
-    <InlineData(External, "contact", DeprovisionAction.ExplicitDisconnect)>
-    <InlineData(External, "group", DeprovisionAction.ExplicitDisconnect)>
-    Sub DeprovisionActionFollowsObjectType(ma As String, objectType As String, expected As DeprovisionAction)
-        Dim action As DeprovisionAction? = Nothing
-        SyncRun.Run({ma, "deprovision", objectType}, action)
-        Assert.Equal(expected, action)
+    <InlineData(Infrastructure, DeprovisionAction.Delete)>
+    <InlineData(External, DeprovisionAction.ExplicitDisconnect)>
+    Sub DeprovisionActionFollowsObjectType(ma As String, expected As DeprovisionAction)
+        For Each objectType As String In {"contact", "group"}
+            Dim action As DeprovisionAction? = Nothing
+            SyncRun.Run({ma, "deprovision", objectType}, action)
+            Assert.Equal(expected, action)
+        Next
         Assert.Throws(Of EntryPointNotImplementedException)(Sub() Run(ma, "deprovision", "computer"))
     End Sub
 
@@ -85,11 +85,11 @@ Public Class MAExtensionObjectTests
     <InlineData(Infrastructure)>
     <InlineData(External)>
     Sub InitializeNeedsEverySetting(ma As String)
+        Dim shipped As String = Utils.ExtensionsDirectory
         Dim settings As New XmlDocument()
-        settings.Load(Path.Combine(Utils.ExtensionsDirectory, "IDMGTprov.xml"))
+        settings.Load(Path.Combine(shipped, "IDMGTprov.xml"))
         Dim container As XmlNode = settings.SelectSingleNode("rules-extension-properties/account-provisioning/container")
         container.RemoveChild(container.SelectSingleNode("disabled-users"))
-        Dim shipped As String = Utils.ExtensionsDirectory
         Utils.ExtensionsDirectory = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Try
             Directory.CreateDirectory(Utils.ExtensionsDirectory)
