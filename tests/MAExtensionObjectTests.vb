@@ -59,7 +59,7 @@ Public Class MAExtensionObjectTests
 
     <Theory>
     <InlineData(Infrastructure, DeprovisionAction.ExplicitDisconnect, "DC=corp,DC=example,DC=com", True)>
-    <InlineData(External, DeprovisionAction.Delete, "DC=partners,DC=example,DC=com", False)>
+    <InlineData(External, DeprovisionAction.ExplicitDisconnect, "DC=partners,DC=example,DC=com", False)>
     Sub DeprovisionDisablesAndMovesUsers(ma As String, expected As DeprovisionAction, root As String, stamped As Boolean)
         Dim action As DeprovisionAction? = Nothing
         Dim csentry As CSEntry = SyncRun.Run({ma, "deprovision", "user", "cs.cn=Smith, J"}, action)

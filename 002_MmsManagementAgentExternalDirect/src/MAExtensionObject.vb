@@ -190,9 +190,9 @@ Public Class MAExtensionObject
                 ' J" is escaped before it becomes "CN=Smith\, J,OU=Disabled,...".
                 DN = fimMA.EscapeDNComponent(RDN).Concat(dname)
                 csentry.DN = DN
-                ' The user is renamed into the disabled container and then deleted from the
-                ' connector space.
-                rv = DeprovisionAction.Delete
+                ' The user is renamed into the disabled container and explicitly disconnected,
+                ' so the account is kept, disabled, and is not joined again.
+                rv = DeprovisionAction.ExplicitDisconnect
 
             Case "contact"
                 ' An explicit disconnect keeps the object from being joined again by the join
