@@ -58,12 +58,12 @@ Public Class MAExtensionObjectTests
     End Sub
 
     <Theory>
-    <InlineData(Infrastructure, DeprovisionAction.ExplicitDisconnect, "DC=corp,DC=example,DC=com", True)>
-    <InlineData(External, DeprovisionAction.ExplicitDisconnect, "DC=partners,DC=example,DC=com", False)>
-    Sub DeprovisionDisablesAndMovesUsers(ma As String, expected As DeprovisionAction, root As String, stamped As Boolean)
+    <InlineData(Infrastructure, "DC=corp,DC=example,DC=com", True)>
+    <InlineData(External, "DC=partners,DC=example,DC=com", False)>
+    Sub DeprovisionDisablesAndMovesUsers(ma As String, root As String, stamped As Boolean)
         Dim action As DeprovisionAction? = Nothing
         Dim csentry As CSEntry = SyncRun.Run({ma, "deprovision", "user", "cs.cn=Smith, J"}, action)
-        Assert.Equal(expected, action)
+        Assert.Equal(DeprovisionAction.ExplicitDisconnect, action)
         Assert.Equal("CN=Smith\, J,OU=Disabled Users," & root, csentry.DN.ToString())
         Assert.Equal(514, csentry("userAccountControl").IntegerValue)
         Assert.Equal(stamped, csentry("description").IsPresent AndAlso csentry("description").Value.StartsWith("Disabled:"))
