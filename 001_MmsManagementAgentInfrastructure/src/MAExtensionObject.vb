@@ -119,7 +119,6 @@ Public Class MAExtensionObject
                         ' Sets bit 512 and clears bit 2 while keeping the other bits. For
                         ' example, 514 Or 512 gives 514, and And Not 2 then gives 512.
                         csentry("userAccountControl").IntegerValue = (UAC Or 512) And Not (2) 'enable user
-                        Dim myUserAccountControl As Integer = csentry("userAccountControl").IntegerValue
 
                     Case "inactive"
 
@@ -150,16 +149,11 @@ Public Class MAExtensionObject
                 ' Uses the same flag rule as the inactive export flow, so 512 becomes 514.
                 csentry("userAccountControl").IntegerValue = UAC Or 2
 
-
-                Dim DNflf As String = IntDisabledUsersContainer
-
-
-
                 ' The new DN keeps the current cn as its RDN. The agent escapes the RDN before
                 ' the disabled container from Initialize is appended.
                 Dim rdn As String = "CN=" & csentry("cn").Value
                 Dim MA As ManagementAgent = Utils.MAs("Infrastructure Directory MA")
-                Dim NewDN As ReferenceValue = MA.EscapeDNComponent(rdn).Concat(DNflf)
+                Dim NewDN As ReferenceValue = MA.EscapeDNComponent(rdn).Concat(IntDisabledUsersContainer)
                 csentry.DN = NewDN
                 ' Records when the connection changed, which keeps a trace on the disabled
                 ' object.
