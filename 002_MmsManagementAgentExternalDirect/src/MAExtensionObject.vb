@@ -30,8 +30,8 @@ Public Class MAExtensionObject
 
     Public Sub Initialize() Implements IMASynchronization.Initialize
         Dim dname As String
-        Dim uname As System.Xml.XmlNode
-        Dim xmlform As New System.Xml.XmlDocument()
+        Dim configNode As System.Xml.XmlNode
+        Dim configdoc As New System.Xml.XmlDocument()
         Dim xmlSuffix As XmlNode
         Dim xmlMailDomain As XmlNode
         Dim XmlCA_DN As XmlNode
@@ -40,24 +40,24 @@ Public Class MAExtensionObject
         filePath = Utils.ExtensionsDirectory
         ' The file is read from the engine's extensions directory. Every element read below must
         ' exist: a missing one yields Nothing and reading its InnerText makes Initialize throw.
-        xmlform.Load((filePath + "\IDMGTprov.xml"))
-        Dim namespaceBase As XmlNode = CType(xmlform, XmlNode).SelectSingleNode("rules-extension-properties/account-provisioning/container")
+        configdoc.Load(filePath + "\IDMGTprov.xml")
+        Dim container As XmlNode = configdoc.SelectSingleNode("rules-extension-properties/account-provisioning/container")
 
-        xmlSuffix = namespaceBase.SelectSingleNode("Ext-upn-suffix")
+        xmlSuffix = container.SelectSingleNode("Ext-upn-suffix")
         ExtUPNsuffix = xmlSuffix.InnerText
-        xmlMailDomain = namespaceBase.SelectSingleNode("ExtMailDomain")
+        xmlMailDomain = container.SelectSingleNode("ExtMailDomain")
         ExtMailDomain = xmlMailDomain.InnerText
-        XmlCA_DN = namespaceBase.SelectSingleNode("issuing-CA-dn")
+        XmlCA_DN = container.SelectSingleNode("issuing-CA-dn")
         CA_DN = XmlCA_DN.InnerText
-        XmlCASubject = namespaceBase.SelectSingleNode("CA-subject-prefix")
+        XmlCASubject = container.SelectSingleNode("CA-subject-prefix")
         CASubject = XmlCASubject.InnerText
 
-        uname = namespaceBase.SelectSingleNode("external-root")
-        dname = uname.InnerText
-        uname = namespaceBase.SelectSingleNode("disabled-users")
+        configNode = container.SelectSingleNode("external-root")
+        dname = configNode.InnerText
+        configNode = container.SelectSingleNode("disabled-users")
         ' The container name is joined to the root text, so "OU=Disabled" and "DC=ext,DC=com" give
         ' "OU=Disabled,DC=ext,DC=com".
-        ExtDisabledUsersContainer = uname.InnerText + "," + dname
+        ExtDisabledUsersContainer = configNode.InnerText + "," + dname
 
     End Sub
 
@@ -89,7 +89,7 @@ Public Class MAExtensionObject
         Throw New EntryPointNotImplementedException()
     End Sub
 
-    Public Function ResolveJoinSearch(ByVal JoinResolution As String, ByVal csentry As CSEntry, ByVal rgmventry() As MVEntry, ByRef MVEntry As Integer, ByRef MVObjectClass As String) As Boolean Implements IMASynchronization.ResolveJoinSearch
+    Public Function ResolveJoinSearch(ByVal JoinResolution As String, ByVal csentry As CSEntry, ByVal rgmventry() As MVEntry, ByRef imventry As Integer, ByRef MVObjectClass As String) As Boolean Implements IMASynchronization.ResolveJoinSearch
         Throw New EntryPointNotImplementedException()
     End Function
 
@@ -151,9 +151,8 @@ Public Class MAExtensionObject
                     ' For employee id "123" this gives X509:<I>, then CA_DN, then <S>, then
                     ' CASubject, then ",CN=123,E=123" followed by ExtMailDomain.
                     csentry("altSecurityIdentities").Value = "X509:<I>" & CA_DN & "<S>" & CASubject & "," & CN & ",E=" & mventry("employeeid").Value & ExtMailDomain
-                    Dim mydebug As String = csentry("altSecurityIdentities").Value
                     ' Writes the built mapping to the console output.
-                    System.Console.Write(mydebug)
+                    System.Console.Write(csentry("altSecurityIdentities").Value)
                 End If
 
 
